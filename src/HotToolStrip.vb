@@ -3,6 +3,10 @@ Friend Class HotToolStrip
     Public Event MoveEx(ByVal sender As Object, ByVal e As MouseEventArgs)
     Public Event LeaveEx(ByVal sender As Object, ByVal e As EventArgs)
 
+    Public Sub New()
+        MyBase.New()
+    End Sub
+
     ''' <summary>
     ''' The base handler runs first, so plain MouseMove subscribers are notified before MoveEx.
     ''' </summary>

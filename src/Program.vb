@@ -5,7 +5,7 @@ Imports System.Threading
 
 Module Program
     Private Const MutexName As String = "Local\SyveRa.SingleInstance"
-    Private Const PipeName As String = "SyveRa.Pipe.1"
+    Friend Const PipeName As String = "SyveRa.Pipe.1"
     Private _appMutex As Mutex
 
     <STAThread()>
