@@ -60,6 +60,9 @@ Module AppConfig
 
     Public UiSize As Integer = 0
 
+    ' 更新检测地址；为空时用 SettingsForm 自带的接口
+    Public UpdateApiUrl As String = Nothing
+
     Public Sub Load()
         SyncLock _lock
             ' The flag is set before reading, so a missing or broken file is not read again on
@@ -90,6 +93,7 @@ Module AppConfig
                 If Not v Is Nothing AndAlso Integer.TryParse(v, us) AndAlso us >= 0 AndAlso us <= 2 Then
                     UiSize = us
                 End If
+                UpdateApiUrl = ExtractValue(json, "UpdateApiUrl")
             Catch
             End Try
         End SyncLock
@@ -101,7 +105,7 @@ Module AppConfig
                 EnsurePath()
                 ' Numbers are written in invariant culture so Load reads them back the same under
                 ' any locale.
-                Dim json As String = "{""RenderCap"": " & RenderCap.ToString(CultureInfo.InvariantCulture) & ", ""DefaultZoom"": """ & DefaultZoom & """, ""CloseMode"": " & CloseMode.ToString(CultureInfo.InvariantCulture) & ", ""UiSize"": " & UiSize.ToString(CultureInfo.InvariantCulture) & "}"
+                Dim json As String = "{""RenderCap"": " & RenderCap.ToString(CultureInfo.InvariantCulture) & ", ""DefaultZoom"": """ & DefaultZoom & """, ""CloseMode"": " & CloseMode.ToString(CultureInfo.InvariantCulture) & ", ""UiSize"": " & UiSize.ToString(CultureInfo.InvariantCulture) & If(UpdateApiUrl Is Nothing, "", ", ""UpdateApiUrl"": """ & UpdateApiUrl & """") & "}"
                 File.WriteAllText(_path, json)
             Catch
             End Try

@@ -225,8 +225,16 @@ Friend Class MainForm
         End Select
     End Sub
 
+    ''' <summary>
+    ''' Mono runs this outside the loop that reports errors, so they are handed to ThreadException.
+    ''' </summary>
     Protected Overrides Function ProcessCmdKey(ByRef msg As Message, keyData As Keys) As Boolean
-        Return HandleKey(keyData) OrElse MyBase.ProcessCmdKey(msg, keyData)
+        Try
+            Return HandleKey(keyData) OrElse MyBase.ProcessCmdKey(msg, keyData)
+        Catch ex As Exception
+            Application.OnThreadException(ex)
+            Return True
+        End Try
     End Function
 
     ''' <summary>

@@ -329,7 +329,7 @@ Friend Class SettingsForm
     Private Shared Function FetchLatestVersion() As LatestVersionInfo
         Dim r As New LatestVersionInfo()
         Try
-            Dim req = DirectCast(WebRequest.Create(UpdateApiUrl), HttpWebRequest)
+            Dim req = DirectCast(WebRequest.Create(If(AppConfig.UpdateApiUrl, UpdateApiUrl)), HttpWebRequest)
             req.Method = "GET" : req.Timeout = 5000 : req.ReadWriteTimeout = 5000 : req.UserAgent = "SyveRa"
             Using resp = req.GetResponse()
                 Using sr As New StreamReader(resp.GetResponseStream(), Encoding.UTF8)
