@@ -29,7 +29,7 @@ Partial Class MainForm
 
         ' 页面：深色底，居中，超出时滚动
         _view = New Panel() With {.Dock = DockStyle.Fill, .AutoScroll = True, .BackColor = Color.FromArgb(40, 40, 40)}
-        _pic = New PictureBox() With {.SizeMode = PictureBoxSizeMode.StretchImage, .BackColor = Color.White}
+        _pic = New PictureBox() With {.SizeMode = PictureBoxSizeMode.StretchImage}
         _view.Controls.Add(_pic)
         AddHandler _view.Resize, Sub() If _fit Then ShowPage() Else CenterPage()
         For Each c As Control In New Control() {_view, _pic}

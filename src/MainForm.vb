@@ -42,6 +42,7 @@ Friend Class MainForm
 
     Private Sub MainForm_Load(sender As Object, e As EventArgs) Handles Me.Load
         Using g As Graphics = CreateGraphics() : _dpi = g.DpiX : End Using
+        _bar.PerformLayout()
         If _args.Length > 0 AndAlso File.Exists(_args(0)) Then OpenFile(_args(0))
     End Sub
 
@@ -77,6 +78,7 @@ Friend Class MainForm
         If _doc <> IntPtr.Zero Then Pdfium.FPDF_CloseDocument(_doc)
         _doc = IntPtr.Zero : _file = Nothing : _count = 0 : _page = 0
         SetImage(Nothing)
+        _pic.Size = Size.Empty
         _lblPage.Text = "0 / 0"
         Me.Text = "SyveRa"
     End Sub
@@ -349,16 +351,23 @@ Friend Class MainForm
         _tray.Dispose()
     End Sub
 
+    ''' <summary>
+    ''' The tray icon stays once shown: Mono does not show it again after it was hidden.
+    ''' </summary>
     Private Sub ShowFromTray()
         Show()
-        _tray.Visible = False
         If WindowState = FormWindowState.Minimized Then WindowState = FormWindowState.Normal
         Activate()
     End Sub
 
+    ' Mono keeps the errors of BeginInvoke to itself, so they are handed to ThreadException.
     Private Sub Receive(msg As String)
-        ShowFromTray()
-        If msg <> "" Then OpenFile(msg)
+        Try
+            ShowFromTray()
+            If msg <> "" Then OpenFile(msg)
+        Catch ex As Exception
+            Application.OnThreadException(ex)
+        End Try
     End Sub
 
     ''' <summary>
