@@ -31,6 +31,7 @@ Public Class SettingsTests
     <Fact>
     Sub AutoStartWritesAndRemovesTheRunValueAndTrayStartShowsNoWindow()
         Dim seen As Boolean
+        Registry.CurrentUser.CreateSubKey(RunKey).DeleteValue("SyveRa", False)
         Using f As MainForm = Start()
             For Each auto In {True, False}
                 OnDialog(Sub(d)
