@@ -42,6 +42,7 @@ Friend Class MainForm
 
     Private Sub MainForm_Load(sender As Object, e As EventArgs) Handles Me.Load
         Using g As Graphics = CreateGraphics() : _dpi = g.DpiX : End Using
+        ' Mono lays out an overflowing toolbar only once it is shown.
         _bar.PerformLayout()
         If _args.Length > 0 AndAlso File.Exists(_args(0)) Then OpenFile(_args(0))
     End Sub
@@ -68,7 +69,7 @@ Friend Class MainForm
         _doc = doc : _file = path
         _count = Pdfium.FPDF_GetPageCount(doc)
         _page = Math.Min(page, _count - 1)
-        _fit = AppConfig.DefaultZoom <> "actual" : _zoom = 1.0F
+        _fit = AppConfig.DefaultZoom <> "actual" : _zoom = 1.0F : _rot = 0
         Me.Text = IO.Path.GetFileName(path) & " - SyveRa"
         ShowPage()
     End Sub
