@@ -49,8 +49,9 @@ Module IconFactory
                         Case "actual"
                             g.DrawRectangle(pen, 1.5F, 2.5F, 17.0F, 15.0F)
                             Using f As New Font("Segoe UI", 6.5F, FontStyle.Bold)
-                                Dim sf As New StringFormat() With {.Alignment = StringAlignment.Center, .LineAlignment = StringAlignment.Center}
-                                g.DrawString("1:1", f, br, New RectangleF(1.5F, 2.5F, 17.0F, 15.0F), sf)
+                                Using sf As New StringFormat() With {.Alignment = StringAlignment.Center, .LineAlignment = StringAlignment.Center}
+                                    g.DrawString("1:1", f, br, New RectangleF(1.5F, 2.5F, 17.0F, 15.0F), sf)
+                                End Using
                             End Using
                         Case "fit"
                             ' The centre square has four diagonal arrows pointing in towards it.

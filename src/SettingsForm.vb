@@ -91,6 +91,7 @@ Friend Class SettingsForm
         If Not ok Then
             If MessageBox.Show(Me, "PDF 关联的注册表键被其他软件以高权限锁定，普通写入被拒。" & vbCrLf & "是否以管理员权限修复？（会弹出 UAC 确认框）", "文件关联", MessageBoxButtons.YesNo, MessageBoxIcon.Warning) = DialogResult.Yes Then
                 RepairAssocElevated()
+                RefreshAssocStatus()
             End If
         End If
     End Sub
@@ -159,25 +160,27 @@ Friend Class SettingsForm
         Dim allOk As Boolean = True
         Dim exe = Application.ExecutablePath
 
-        ' ① 确保本程序的可执行文件登记（供打开方式 / Applications 发现）
-        If Not EnsureProgId() Then allOk = False
+        ' ① 确保本程序的可执行文件登记（供打开方式 / Applications 发现）；①② 仅在添加时登记
+        If [on] AndAlso Not EnsureProgId() Then allOk = False
 
         ' ② Applications\SyveRa.exe（HKCU\Software\Classes\Applications 优先级高于 HKCR)
-        Try
-            Using app = Registry.CurrentUser.CreateSubKey("Software\Classes\Applications\SyveRa.exe")
-                app.SetValue("FriendlyAppName", AppTitle)
-                Dim arr As String() = AssocExts.Select(Function(e) "." & e).ToArray()
-                app.SetValue("SupportedTypes", arr, RegistryValueKind.MultiString)
-                Using dd = app.CreateSubKey("DefaultIcon")
-                    dd.SetValue("", exe & ",0")
+        If [on] Then
+            Try
+                Using app = Registry.CurrentUser.CreateSubKey("Software\Classes\Applications\SyveRa.exe")
+                    app.SetValue("FriendlyAppName", AppTitle)
+                    Dim arr As String() = AssocExts.Select(Function(e) "." & e).ToArray()
+                    app.SetValue("SupportedTypes", arr, RegistryValueKind.MultiString)
+                    Using dd = app.CreateSubKey("DefaultIcon")
+                        dd.SetValue("", exe & ",0")
+                    End Using
+                    Using c = app.CreateSubKey("shell\open\command")
+                        c.SetValue("", """" & exe & """ ""%1""")
+                    End Using
                 End Using
-                Using c = app.CreateSubKey("shell\open\command")
-                    c.SetValue("", """" & exe & """ ""%1""")
-                End Using
-            End Using
-        Catch
-            allOk = False
-        End Try
+            Catch
+                allOk = False
+            End Try
+        End If
 
         ' ③ .pdf 的打开方式（HKCU\Software\Classes 优先级高于 HKCR)
         Try
@@ -252,16 +255,18 @@ Friend Class SettingsForm
             "reg add ""HKCU\Software\Microsoft\Windows\CurrentVersion\Explorer\FileExts\." & ext & "\OpenWithProgids"" /v SyveRa.Document /t REG_SZ /d """" /f"
         }
         Try
+            ' 提权进程可能以另一账户运行，所以按 SID 写入当前用户的配置单元，而非 HKCU
+            Dim hive As String = "HKU\" & System.Security.Principal.WindowsIdentity.GetCurrent().User.Value & "\"
             ' Verb runas needs UseShellExecute True. A cancelled UAC prompt throws from
             ' Process.Start and ends in the Catch.
             Dim ps As New ProcessStartInfo("powershell.exe") With {
-                .Arguments = "-NoProfile -Command " & String.Join("; ", cmds),
+                .Arguments = "-NoProfile -Command " & String.Join("; ", cmds).Replace("HKCU\", hive),
                 .Verb = "runas",
                 .UseShellExecute = True,
                 .WindowStyle = ProcessWindowStyle.Hidden
             }
-            ' Process.Start returns without waiting for the elevated commands to finish.
-            Diagnostics.Process.Start(ps)
+            ' Wait for the elevated commands, so the shell is notified after they have run.
+            Diagnostics.Process.Start(ps).WaitForExit()
             NotifyShellAssoc()
         Catch
             ' UAC 被取消或失败，不影响主流程

@@ -92,18 +92,22 @@ Public Class SettingsTests
     <Fact>
     Sub AssociationAddThenRemove()
         Dim states As New List(Of String)
+        Dim apps As String = "Software\Classes\Applications\SyveRa.exe"
+        ' 只有"打开方式"项时（如提权修复所写）移除，不再登记本程序
+        Registry.CurrentUser.DeleteSubKeyTree(apps, False)
+        Registry.CurrentUser.CreateSubKey("Software\Classes\.pdf\OpenWithProgids").SetValue("SyveRa.Document", "")
         Using f As MainForm = Start()
             OnDialog(Sub(d)
                          Dim status As Label = Find(Of Label)(d, Function(l) l.Text.StartsWith("当前状态"))
-                         For Each caption In {"添加关联", "移除关联"}
+                         For Each caption In {"移除关联", "添加关联", "移除关联"}
                              Find(Of Button)(d, Function(b) b.Text = caption).PerformClick()
-                             states.Add(status.Text)
+                             states.Add(status.Text & "|" & (Registry.CurrentUser.OpenSubKey(apps) IsNot Nothing))
                          Next
                          d.DialogResult = DialogResult.Cancel
                      End Sub)
             Click(f, "gear")
         End Using
-        Assert.Equal({"当前状态：已关联 PDF", "当前状态：未关联 PDF"}, states)
+        Assert.Equal({"当前状态：未关联 PDF|False", "当前状态：已关联 PDF|True", "当前状态：未关联 PDF|True"}, states)
     End Sub
 
     <Fact>
