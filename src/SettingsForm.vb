@@ -36,25 +36,9 @@ Friend Class SettingsForm
         InitializeComponent()
     End Sub
 
-    Private _CloseMode As Integer
     Public Property CloseMode As Integer
-        Get
-            Return _CloseMode
-        End Get
-        Set(ByVal value As Integer)
-            _CloseMode = value
-        End Set
-    End Property
 
-    Private _UiSize As Integer
     Public Property UiSize As Integer
-        Get
-            Return _UiSize
-        End Get
-        Set(ByVal value As Integer)
-            _UiSize = value
-        End Set
-    End Property
 
     Private Sub UpdateCapLabel()
         _lblCap.Text = _trk.Value.ToString() & "x"
@@ -348,9 +332,9 @@ Friend Class SettingsForm
                         ' 回退：latest_version 只能是 null 或对象，明确区分后再取一次最新记录
                         Dim lv As Match = Regex.Match(json, """latest_version""\s*:\s*(null|\{)")
                         If lv.Success AndAlso lv.Groups(1).Value <> "null" Then
-                            Dim sub_ As String = json.Substring(lv.Index)
-                            r.VersionNo = ExtractJsonString(sub_, "version_no")
-                            r.ReleaseDate = ExtractJsonString(sub_, "release_date")
+                            Dim latestJson As String = json.Substring(lv.Index)
+                            r.VersionNo = ExtractJsonString(latestJson, "version_no")
+                            r.ReleaseDate = ExtractJsonString(latestJson, "release_date")
                             r.HasRelease = Not String.IsNullOrEmpty(r.VersionNo)
                         Else
                             r.HasRelease = False
