@@ -25,16 +25,16 @@ Module AppConfig
     ''' </summary>
     Private Sub EnsurePath()
         If _path Is Nothing Then
-            Dim appDir As String = Path.Combine(Application.StartupPath, ConfigFileName)
-            If IsDirWritable(Path.GetDirectoryName(appDir)) Then
-                _path = appDir
+            Dim appPath As String = Path.Combine(Application.StartupPath, ConfigFileName)
+            If IsDirWritable(Path.GetDirectoryName(appPath)) Then
+                _path = appPath
             Else
-                Dim [sub] As String = Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData), "SyveRa")
+                Dim roamingDir As String = Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData), "SyveRa")
                 Try
-                    Directory.CreateDirectory([sub])
+                    Directory.CreateDirectory(roamingDir)
                 Catch
                 End Try
-                _path = Path.Combine([sub], ConfigFileName)
+                _path = Path.Combine(roamingDir, ConfigFileName)
             End If
         End If
     End Sub
