@@ -134,8 +134,8 @@ Module IconFactory
                             g.DrawEllipse(pen, 5.5F, 5.5F, 9.0F, 9.0F)
                             ' Draws eight teeth at 45 degree steps, from the ring's radius of 4.5
                             ' out to 8.5. At 0 degrees a tooth runs from (14.5,10) to (18.5,10).
-                            For ar As Integer = 0 To 315 Step 45
-                                Dim rad As Double = ar * Math.PI / 180
+                            For angle As Integer = 0 To 315 Step 45
+                                Dim rad As Double = angle * Math.PI / 180
                                 Dim cosV As Double = Math.Cos(rad)
                                 Dim sinV As Double = Math.Sin(rad)
                                 g.DrawLine(pen, CSng(10 + 4.5 * cosV), CSng(10 + 4.5 * sinV), CSng(10 + 8.5 * cosV), CSng(10 + 8.5 * sinV))
